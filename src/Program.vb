@@ -1,7 +1,7 @@
 Module Program
 
     Sub Main(ByVal args() As String)
-        Dim a(3) As String
+        Dim a() As String = {"", "", "", ""}
         Array.Copy(args, a, Math.Min(args.Length, 4))
         Select Case a(0)
             Case "WriteStrINI" : Console.WriteLine(WriteStrINI(a(1), a(2), a(3), inifile))

@@ -50,4 +50,28 @@ Public Class Module1Tests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub IniSettingsWrittenAndReadBack()
+        Dim folder As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
+        Directory.CreateDirectory(folder)
+        Dim ini As String = folder & "\SuperTaskAID.ini"
+        Try
+            Assert.Equal(1, WriteStrINI("Main", "Name", "abc def", ini))
+            Assert.Equal(1, WriteStrINI("Main", "Count", "12", ini))
+            Assert.Equal(1, WriteStrINI("Other", "Name", "x", ini))
+            Assert.Equal(1, WriteStrINI("main", "NAME", "new", ini))
+            Assert.Equal("new", GetStrFromINI("Main", "Name", "", ini))
+            Assert.Equal(12, GetIntFromINI("Main", "Count", 7, ini))
+            Assert.Equal("x", GetStrFromINI("Other", "Name", "", ini))
+            Assert.Equal("none", GetStrFromINI("Main", "Missing", "none", ini))
+            Assert.Equal(7, GetIntFromINI("Third", "Count", 7, ini))
+            Assert.NotEqual(0L, WriteOneString("Other", "Path", "C:\a", ini))
+            Assert.Equal("C:\a", ReadOneString("Other", "Path", ini))
+            Assert.Equal("", ReadOneString("Other", "Missing", ini))
+            Assert.Equal(0, WriteStrINI("Main", "Name", "x", folder & "\no\SuperTaskAID.ini"))
+        Finally
+            Directory.Delete(folder, True)
+        End Try
+    End Sub
+
 End Class
