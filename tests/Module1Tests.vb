@@ -51,6 +51,17 @@ Public Class Module1Tests
     End Sub
 
     <Fact>
+    Public Sub MachineCodeOfBootDisk()
+        Dim code As String = GetSUID(False)
+        Dim runDiskCode As String = GetSUID(True)
+        Assert.Matches("^[^/+=]{14}$", code)
+        Assert.Matches("^[^/+=]{20}$", runDiskCode)
+        Assert.Equal(code, GetSUID(False))
+        Assert.Equal(runDiskCode, GetSUID(True))
+        Assert.NotEqual(code, runDiskCode.Substring(0, 14))
+    End Sub
+
+    <Fact>
     Public Sub IniSettingsWrittenAndReadBack()
         Dim folder As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
         Directory.CreateDirectory(folder)
