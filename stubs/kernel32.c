@@ -62,24 +62,24 @@ long GetPrivateProfileStringA(const char *section, const char *key, const char *
     char *text = load(file, path, sizeof path);
     const char *value = NULL, *end = NULL;
     int in = 0;
-    for (const char *s = text; s && *s; s = line_end(s))
-        if (parse(s, line_end(s), section, key, &in, &value) == 2) {
-            end = line_end(s);
-            break;
-        }
+    for (const char *s = text; s && *s && !value; s = end) {
+        end = line_end(s);
+        parse(s, end, section, key, &in, &value);
+    }
     if (!value) {
         value = def ? def : "";
         end = value + strlen(value);
     }
     while (value < end && isspace((unsigned char)*value)) value++;
     while (end > value && isspace((unsigned char)end[-1])) end--;
-    long n = size > 0 && end - value > size - 1 ? size - 1 : end - value;
+    long n = 0;
     if (size > 0) {
+        n = end - value < size ? end - value : size - 1;
         memcpy(buffer, value, n);
         buffer[n] = 0;
     }
     free(text);
-    return size > 0 ? n : 0;
+    return n;
 }
 
 int GetPrivateProfileIntA(const char *section, const char *key, int def, const char *file)
@@ -100,14 +100,15 @@ long WritePrivateProfileStringA(const char *section, const char *key, const char
     }
     const char *old;
     int in = 0, done = 0;
-    for (const char *s = text; s && *s; s = line_end(s)) {
-        int was = in, kind = parse(s, line_end(s), section, key, &in, &old);
+    for (const char *s = text, *e; s && *s; s = e) {
+        e = line_end(s);
+        int was = in, kind = parse(s, e, section, key, &in, &old);
         if (!done && (kind == 2 || (kind == 1 && was))) {
             if (value) fprintf(f, "%s=%s\r\n", key, value);
             done = 1;
             if (kind == 2) continue;
         }
-        fwrite(s, 1, line_end(s) - s, f);
+        fwrite(s, 1, e - s, f);
     }
     if (!done && value) {
         if (text && *text && text[strlen(text) - 1] != '\n') fputs("\r\n", f);
