@@ -136,8 +136,8 @@ Module Module1
         Do
             xcValue1 = Right(xcStr1, 1)
             xcStr1 = Left(xcStr1, Len(xcStr1) - 1)
-        Loop While xcValue1 <> "\"
-        xcStr1 = xcStr1 & "\"
+        Loop While xcValue1 <> "\" And xcStr1 <> ""
+        If xcValue1 = "\" Then xcStr1 = xcStr1 & "\"
         PathGet = xcStr1
     End Function
 
@@ -155,7 +155,7 @@ Module Module1
             If i = 1 Then i = 0
         Loop
         Dim b As Integer
-        b = Len(xcStr2) - 7
+        b = Math.Max(Len(xcStr2) - 7, 0)
         StrTrim = Mid(xcStr2, 1, b)
     End Function
 
