@@ -197,7 +197,7 @@ Module Module1
     Public Function GetSUID(ByVal udiskflag As Boolean) As String
 
 
-        Dim connectIpStr As String
+        Dim diskInfo As String
         Dim driveid As Int32 = 0
 
         If udiskflag = True Then
@@ -245,24 +245,24 @@ Module Module1
         For Each disk As ManagementObject In wmiSearcher2.Get()
 
             If disk("Index") = driveid Then
-                connectIpStr = disk("serialnumber")
-                connectIpStr = connectIpStr & disk("Model")
-                connectIpStr = connectIpStr + disk("Size").ToString()
+                diskInfo = disk("serialnumber")
+                diskInfo = diskInfo & disk("Model")
+                diskInfo = diskInfo + disk("Size").ToString()
                 Exit For
             End If
         Next
 
-        connectIpStr = connectIpStr + "dgeryooo"
-        Dim connectIPEncode2 As String
-        Dim connectIPEncode3 As String
+        diskInfo = diskInfo + "dgeryooo"
+        Dim diskInfoEncoded As String
+        Dim machineCode As String
         If udiskflag = True Then
-            connectIPEncode2 = EncryptDes(connectIpStr, "DOPN7G0Z", "12084652")
-            connectIPEncode3 = Mid(connectIPEncode2, 1, 20)
+            diskInfoEncoded = EncryptDes(diskInfo, "DOPN7G0Z", "12084652")
+            machineCode = Mid(diskInfoEncoded, 1, 20)
         Else
-            connectIPEncode2 = EncryptDes(connectIpStr, "EMSPZ4N0", "65317892")
-            connectIPEncode3 = Mid(connectIPEncode2, 1, 14)
+            diskInfoEncoded = EncryptDes(diskInfo, "EMSPZ4N0", "65317892")
+            machineCode = Mid(diskInfoEncoded, 1, 14)
         End If
-        Return connectIPEncode3.Replace("/", "A").Replace("+", "c").Replace("=", "f")
+        Return machineCode.Replace("/", "A").Replace("+", "c").Replace("=", "f")
     End Function
 
     Public Function BytesLastIndexOf(ByVal buffer As Byte(), ByVal length As Integer, ByVal Search As String) As Integer
