@@ -49,29 +49,23 @@ Module Module1
 
 
     Public Function GetIntFromINI(ByVal sectionName As String, ByVal keyName As String, ByVal defaultValue As Integer, ByVal iniPath As String) As Integer
-        Dim x As Integer
-        x = GetPrivateProfileInt(sectionName, keyName, defaultValue, iniPath)
-        GetIntFromINI = x
+        GetIntFromINI = GetPrivateProfileInt(sectionName, keyName, defaultValue, iniPath)
 
     End Function
 
     Public Function GetStrFromINI(ByVal sectionName As String, ByVal keyName As String, ByVal defaultValue As String, ByVal iniPath As String) As String
-        Dim x As String
-        Dim i As String
-        i = Space$(256)
-        GetPrivateProfileString(sectionName, keyName, defaultValue, i, Len(i), iniPath)
-        x = Left(i, InStr(i, Chr(0)) - 1)
-        GetStrFromINI = x
+        Dim buffer As String
+        buffer = Space$(256)
+        GetPrivateProfileString(sectionName, keyName, defaultValue, buffer, Len(buffer), iniPath)
+        GetStrFromINI = Left(buffer, InStr(buffer, Chr(0)) - 1)
     End Function
     Public Function WriteStrINI(ByVal sectionName As String, ByVal keyName As String, ByVal setValue As String, ByVal iniPath As String) As Integer
         Dim i As Long
-        Dim j As Integer
         i = WritePrivateProfileString(sectionName, keyName, setValue, iniPath)
         If i <> 0 Then
             i = 1
         End If
-        j = i
-        WriteStrINI = j
+        WriteStrINI = i
 
     End Function
 
