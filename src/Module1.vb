@@ -93,7 +93,7 @@ Module Module1
         Try
             System.Diagnostics.Process.Start(myProcess1)
         Catch ex As Exception
-            MessageBox.Show(ex.Message.ToString)
+            MessageBox.Show(ex.Message)
         End Try
 
 
@@ -113,7 +113,7 @@ Module Module1
         Try
             System.Diagnostics.Process.Start(myProcess1)
         Catch ex As Exception
-            MessageBox.Show(ex.Message.ToString)
+            MessageBox.Show(ex.Message)
         End Try
 
 
@@ -148,9 +148,7 @@ Module Module1
             i = InStr(xcStr2, "\") + 1
             If i = 1 Then i = 0
         Loop
-        Dim b As Integer
-        b = Math.Max(Len(xcStr2) - 7, 0)
-        StrTrim = Mid(xcStr2, 1, b)
+        StrTrim = Mid(xcStr2, 1, Math.Max(Len(xcStr2) - 7, 0))
     End Function
 
 
@@ -207,7 +205,7 @@ Module Module1
                 End If
                 Dim sdn As StorageDeviceNumber = New StorageDeviceNumber
                 Dim bytesReturned As Int32 = 0
-                Dim success As Boolean = (DeviceIoControl(handle, IOCTL_STORAGE_GET_DEVICE_NUMBER, CType(0, Object), 0, sdn, 122, bytesReturned, 0) <> 0)
+                Dim success As Boolean = (DeviceIoControl(handle, IOCTL_STORAGE_GET_DEVICE_NUMBER, 0, 0, sdn, 122, bytesReturned, 0) <> 0)
                 CloseHandle(handle)
                 If (success = False) Then
                     Throw New System.Exception("错误 - 获取物理磁盘号失败")
@@ -303,7 +301,6 @@ Module Module1
         End If
 
         Dim des = New DESCryptoServiceProvider()
-        Dim bytes = ASCIIEncoding.Default.GetBytes(SourceStr)
         des.Key = ASCIIEncoding.UTF8.GetBytes(myKey)
         des.IV = ASCIIEncoding.UTF8.GetBytes(myIV)
         Dim ms = New System.IO.MemoryStream()
